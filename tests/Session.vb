@@ -20,6 +20,10 @@ Public Module Session
         Boxes.Clear()
         Answer = DialogResult.Yes
         ScrollLockKeyboard.State = False
+        ' What a freshly loaded plug-in has, though it stays loaded here from session to session.
+        MyCommands.allDocs = Nothing
+        MyCommands.isDebug = False
+        MyCommands.foreignWinMsg = 0
         Host.Start(profile, drawings)
         Host.Load(GetType(MyCommands).Assembly)
     End Sub
