@@ -165,6 +165,7 @@ Public Class MyCommands
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 End Try
             End If
+            If Not mHandler Is Nothing Then RemoveHandler rDoc.Editor.PointMonitor, CType(mHandler, PointMonitorEventHandler)
 
             eHandler = New CommandEventHandler(AddressOf cmdEnded)
             AddHandler rDoc.CommandEnded, CType(eHandler, CommandEventHandler)
@@ -174,6 +175,9 @@ Public Class MyCommands
 
             xHandler = New DocumentBeginCloseEventHandler(AddressOf docEnded)
             AddHandler rDoc.BeginDocumentClose, CType(xHandler, DocumentBeginCloseEventHandler)
+
+            mHandler = New PointMonitorEventHandler(AddressOf pointEv)
+            AddHandler rDoc.Editor.PointMonitor, CType(mHandler, PointMonitorEventHandler)
 
             ' set synchronization ON by pressing Scroll Lock ...
             If My.Computer.Keyboard.ScrollLock = False Then
@@ -545,6 +549,7 @@ Public Class MyCommands
             Catch ex As Autodesk.AutoCAD.Runtime.Exception
             End Try
         End If
+        If Not mHandler Is Nothing Then RemoveHandler rDoc.Editor.PointMonitor, CType(mHandler, PointMonitorEventHandler)
 
     End Sub
 
@@ -616,6 +621,7 @@ Public Class MyCommands
             Catch ex As Autodesk.AutoCAD.Runtime.Exception
             End Try
         End If
+        If Not mHandler Is Nothing Then RemoveHandler rDoc.Editor.PointMonitor, CType(mHandler, PointMonitorEventHandler)
 
     End Sub
 

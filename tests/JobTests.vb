@@ -44,6 +44,19 @@ Public Class JobTests
     End Sub
 
     <Fact> _
+    Public Sub EveryEleventhPointerMoveSyncsTheFollowersUntilDWGsyncOff()
+        StartThree()
+        Run("DWGsync", "SCROLLLOCK", "PAN 5 2", "SCROLLLOCK")
+        Run(Enumerable.Repeat("MOVE 1 1", 10).ToArray())
+        AssertFollowerA(100, 50, 80)
+        Run("MOVE 1 1")
+        AssertFollowerA(105, 52, 80)
+        Run("DWGsyncOff", "SCROLLLOCK", "PAN 5 2", "SCROLLLOCK")
+        Run(Enumerable.Repeat("MOVE 1 1", 11).ToArray())
+        AssertFollowerA(105, 52, 80)
+    End Sub
+
+    <Fact> _
     Public Sub DWGsyncUpdRefusesBeforeDWGsyncAndFromAFollower()
         StartThree()
         Run("DWGsyncUpd", "DWGsync", "DOC A.dwg", "DWGsyncUpd")
