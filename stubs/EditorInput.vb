@@ -13,7 +13,7 @@ Namespace Autodesk.AutoCAD.EditorInput
 
     Public Class Editor
         Public ReadOnly Document As Document
-        Friend ReadOnly View As ViewTableRecord
+        Friend View As ViewTableRecord
         Public Event PointMonitor As PointMonitorEventHandler
 
         Friend Sub New(ByVal document As Document, ByVal view As ViewTableRecord)
@@ -30,10 +30,7 @@ Namespace Autodesk.AutoCAD.EditorInput
         End Function
 
         Public Sub SetCurrentView(ByVal record As ViewTableRecord)
-            View.CenterPoint = record.CenterPoint
-            View.Height = record.Height
-            View.Width = record.Width
-            View.ViewDirection = record.ViewDirection
+            View = record.Copy()
         End Sub
 
         ''' <summary>There is no screen to redraw.</summary>
