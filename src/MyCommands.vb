@@ -110,7 +110,6 @@ Public Class MyCommands
             mousecnt = 0.0
             isInternal = True
             actdoc = Core.Application.DocumentManager.MdiActiveDocument
-            rDoc = Core.Application.DocumentManager.MdiActiveDocument
 
             mH = MsgBox("The current drawing " + actdoc.Name + " is now the ""DWGsync MASTER""." + vbCrLf + vbCrLf + "Tile windows vertically?", vbYesNo)
             If mH = vbYes Then
@@ -166,6 +165,7 @@ Public Class MyCommands
                 End Try
             End If
             If Not mHandler Is Nothing Then RemoveHandler rDoc.Editor.PointMonitor, CType(mHandler, PointMonitorEventHandler)
+            rDoc = Core.Application.DocumentManager.MdiActiveDocument
 
             eHandler = New CommandEventHandler(AddressOf cmdEnded)
             AddHandler rDoc.CommandEnded, CType(eHandler, CommandEventHandler)

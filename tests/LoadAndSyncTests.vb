@@ -39,6 +39,8 @@ Public Class LoadAndSyncTests
         Assert.True(MyCommands.syncBox.Visible)
         Assert.Equal("[DWGsync ScrLock=ON]", Status())
         Assert.True(CType(MyCommands.syncBox.Controls("Scroll1"), CheckBox).Checked)
+        Run("DOC A.dwg", "DWGsync", "DOC M.dwg", "CLOSE", "DOC A.dwg", "PAN 5 2")
+        Assert.Equal(New Point2d(-15, 2), View("B.dwg").CenterPoint)
     End Sub
 
 End Class
