@@ -389,7 +389,7 @@ Public Class MyCommands
 
                             For Each acapp In allDocs
 
-                                If acapp IsNot actdoc Then
+                                If acapp IsNot actdoc And IDoc < viewHANDLEA.Length Then
 
                                     Try
                                         viewHandle = acapp.Window.Handle
@@ -402,7 +402,8 @@ Public Class MyCommands
                                     ' document enumeration. A different window handle, or
                                     ' 99999 when the handle cannot be read, means the
                                     ' positions have shifted. The warning is only a warning:
-                                    ' the view is still moved.
+                                    ' the view is still moved. Drawings opened after
+                                    ' DWGsync have no position recorded and are left alone.
                                     If viewHandle <> viewHANDLEA(IDoc) Then
                                         msEditor.WriteMessage("Warning: drawing " + viewName + "/" + CStr(viewHandle) + " is different or does not exist!" + vbNewLine)
                                         Beep()

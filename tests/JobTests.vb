@@ -13,8 +13,9 @@ Public Class JobTests
     <Fact> _
     Public Sub MasterPanAndZoomMoveAndScaleTheFollowersOnlyWhileScrollLockIsOn()
         StartThree()
-        Run("DWGsync", "PAN 5 2", "ZOOM 0.5")
+        Run("DWGsync", "OPEN N.dwg", "DOC M.dwg", "PAN 5 2", "ZOOM 0.5")
         AssertFollowerA(105, 52, 40)
+        Assert.Equal(100.0, View("N.dwg").Height)
         Assert.Equal(60.0, View("A.dwg").Width)
         Assert.Equal(New Point2d(-15, 2), View("B.dwg").CenterPoint)
         Run("SCROLLLOCK", "PAN 5 2", "ZOOM 0.5")
