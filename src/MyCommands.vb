@@ -550,6 +550,12 @@ Public Class MyCommands
             Catch ex As Autodesk.AutoCAD.Runtime.Exception
             End Try
         End If
+        If Not xHandler Is Nothing Then
+            Try
+                RemoveHandler rDoc.BeginDocumentClose, CType(xHandler, DocumentBeginCloseEventHandler)
+            Catch ex As Autodesk.AutoCAD.Runtime.Exception
+            End Try
+        End If
         If Not mHandler Is Nothing Then RemoveHandler rDoc.Editor.PointMonitor, CType(mHandler, PointMonitorEventHandler)
 
     End Sub
