@@ -83,8 +83,6 @@ Public Class MyCommands
         Dim cView As ViewTableRecord
         Dim msEditor As Editor = Core.Application.DocumentManager.MdiActiveDocument.Editor
         Dim mH As Integer
-        Dim mNB As Integer = 255
-        Dim myMsg As String = "                                                                                                    "
         Dim IDoc As Integer
         Dim IDoci As Integer
 
@@ -224,7 +222,6 @@ Public Class MyCommands
 
     Public Shared Sub cmdEnded(ByVal o As Object, ByVal e As CommandEventArgs)
 
-        Dim msEditor As Editor = Core.Application.DocumentManager.MdiActiveDocument.Editor
         Dim cn As String = e.GlobalCommandName
 
         If Not isInternal And _
@@ -258,9 +255,6 @@ Public Class MyCommands
     End Sub
 
     Public Shared Sub pointEv(ByVal sender As Object, ByVal e As PointMonitorEventArgs)
-
-        Dim mEditor As Editor = CType(sender, Editor)
-        Dim dm As Document = mEditor.Document
 
         mousecnt = mousecnt + 1
 

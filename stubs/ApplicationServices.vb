@@ -52,7 +52,7 @@ Namespace Autodesk.AutoCAD.ApplicationServices
         Friend Sub New(ByVal name As String, ByVal view As ViewTableRecord, ByVal window As Window)
             Me.Name = name
             Me.Window = window
-            Editor = New Editor(Me, view)
+            Editor = New Editor(view)
         End Sub
 
         Friend Sub EndCommand(ByVal globalCommandName As String)

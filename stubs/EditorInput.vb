@@ -1,6 +1,5 @@
 ' Stand-in of the CAD host's editor: the command line (standard output) and the current view of
 ' one drawing.
-Imports Autodesk.AutoCAD.ApplicationServices
 Imports Autodesk.AutoCAD.DatabaseServices
 
 Namespace Autodesk.AutoCAD.EditorInput
@@ -12,12 +11,10 @@ Namespace Autodesk.AutoCAD.EditorInput
     Public Delegate Sub PointMonitorEventHandler(ByVal sender As Object, ByVal e As PointMonitorEventArgs)
 
     Public Class Editor
-        Public ReadOnly Document As Document
         Friend View As ViewTableRecord
         Public Event PointMonitor As PointMonitorEventHandler
 
-        Friend Sub New(ByVal document As Document, ByVal view As ViewTableRecord)
-            Me.Document = document
+        Friend Sub New(ByVal view As ViewTableRecord)
             Me.View = view
         End Sub
 
