@@ -101,7 +101,7 @@ Public Class MyCommands
             Array.Resize(viewSizeA, IDoc)
             Array.Resize(viewHANDLEA, IDoc)
             Array.Clear(viewCtrA, viewCtrA.GetLowerBound(0), viewCtrA.Length)
-            Array.Clear(viewDirA, viewCtrA.GetLowerBound(0), viewCtrA.Length)
+            Array.Clear(viewDirA, viewDirA.GetLowerBound(0), viewDirA.Length)
             Array.Clear(viewSizeA, viewSizeA.GetLowerBound(0), viewSizeA.Length)
             Array.Clear(viewHANDLEA, viewHANDLEA.GetLowerBound(0), viewHANDLEA.Length)
 
