@@ -78,28 +78,28 @@ Public Class MyCommands
     <CommandMethod("DWGsync", CommandFlags.Session)> _
      Public Shared Sub DwgDoSync()
 
-        Dim acapp As Document
+        Dim acDoc As Document
         Dim mpDoc As Document
         Dim cView As ViewTableRecord
         Dim msEditor As Editor = Core.Application.DocumentManager.MdiActiveDocument.Editor
-        Dim mH As Integer
+        Dim tileAnswer As Integer
+        Dim docCount As Integer
         Dim IDoc As Integer
-        Dim IDoci As Integer
 
 
         InitDWGsync()
         ' Initiate Synchronization
         ' ----------------------------------------
-        IDoc = Core.Application.DocumentManager.Count
-        If IDoc >= 2 Then
+        docCount = Core.Application.DocumentManager.Count
+        If docCount >= 2 Then
 
             isOFF = False
             ' The arrays are reused across DWGsync runs. Resizing keeps old entries, so they
             ' are cleared here.
-            Array.Resize(viewCtrA, IDoc)
-            Array.Resize(viewDirA, IDoc)
-            Array.Resize(viewSizeA, IDoc)
-            Array.Resize(viewHANDLEA, IDoc)
+            Array.Resize(viewCtrA, docCount)
+            Array.Resize(viewDirA, docCount)
+            Array.Resize(viewSizeA, docCount)
+            Array.Resize(viewHANDLEA, docCount)
             Array.Clear(viewCtrA, viewCtrA.GetLowerBound(0), viewCtrA.Length)
             Array.Clear(viewDirA, viewDirA.GetLowerBound(0), viewDirA.Length)
             Array.Clear(viewSizeA, viewSizeA.GetLowerBound(0), viewSizeA.Length)
@@ -109,8 +109,8 @@ Public Class MyCommands
             isInternal = True
             actdoc = Core.Application.DocumentManager.MdiActiveDocument
 
-            mH = MsgBox("The current drawing " + actdoc.Name + " is now the ""DWGsync MASTER""." + vbCrLf + vbCrLf + "Tile windows vertically?", vbYesNo)
-            If mH = vbYes Then
+            tileAnswer = MsgBox("The current drawing " + actdoc.Name + " is now the ""DWGsync MASTER""." + vbCrLf + vbCrLf + "Tile windows vertically?", vbYesNo)
+            If tileAnswer = vbYes Then
                 Autodesk.AutoCAD.ApplicationServices.Application.DocumentWindowCollection.TileVertically()
             End If
 
@@ -184,30 +184,30 @@ Public Class MyCommands
                 TheWS.SendKeys("{SCROLLLOCK}")
             End If
 
-            ' IDoci advances for every document, the master included, so the array index
+            ' IDoc advances for every document, the master included, so the array index
             ' always equals the enumeration position.
-            IDoci = 0
-            For Each acapp In allDocs
+            IDoc = 0
+            For Each acDoc In allDocs
 
-                If acapp IsNot actdoc Then
+                If acDoc IsNot actdoc Then
                     ' get ViewCtr from the beginning
-                    Core.Application.DocumentManager.MdiActiveDocument = acapp
+                    Core.Application.DocumentManager.MdiActiveDocument = acDoc
                     mpDoc = Core.Application.DocumentManager.MdiActiveDocument
 
                     cView = mpDoc.Editor.GetCurrentView
                     Using cView
                         With cView
-                            viewCtrA(IDoci) = cView.CenterPoint
-                            viewDirA(IDoci) = cView.ViewDirection
+                            viewCtrA(IDoc) = cView.CenterPoint
+                            viewDirA(IDoc) = cView.ViewDirection
                         End With
-                        viewSizeA(IDoci) = cView.Height
-                        viewHANDLEA(IDoci) = acapp.Window.Handle
+                        viewSizeA(IDoc) = cView.Height
+                        viewHANDLEA(IDoc) = acDoc.Window.Handle
                         Core.Application.DocumentManager.MdiActiveDocument = actdoc
                     End Using
 
                 End If
 
-                IDoci += 1
+                IDoc += 1
             Next
 
             Core.Application.DocumentManager.MdiActiveDocument = actdoc
@@ -321,7 +321,7 @@ Public Class MyCommands
     <CommandMethod("DWGsyncUpd", CommandFlags.Session)> _
      Public Shared Sub DwgDoUpdate()
 
-        Dim acapp As Document
+        Dim acDoc As Document
         Dim nwDoc As Document
         Dim mpDoc As Document
         Dim mpDb As Database
@@ -337,7 +337,7 @@ Public Class MyCommands
         Dim viewsize As Double
         Dim viewsize2 As Double
         Dim viewctab As String
-        Dim flaggy As Boolean
+        Dim wasTouched As Boolean
 
         Dim viewHandle As Integer
         Dim viewName As String
@@ -381,13 +381,13 @@ Public Class MyCommands
 
                             IDoc = 0
 
-                            For Each acapp In allDocs
+                            For Each acDoc In allDocs
 
-                                If acapp IsNot actdoc And IDoc < viewHANDLEA.Length Then
+                                If acDoc IsNot actdoc And IDoc < viewHANDLEA.Length Then
 
                                     Try
-                                        viewHandle = acapp.Window.Handle
-                                        viewName = acapp.Name
+                                        viewHandle = acDoc.Window.Handle
+                                        viewName = acDoc.Name
                                     Catch ex As Autodesk.AutoCAD.Runtime.Exception
                                         viewHandle = 99999
                                         viewName = "???"
@@ -403,7 +403,7 @@ Public Class MyCommands
                                         Beep()
                                     End If
 
-                                    Core.Application.DocumentManager.MdiActiveDocument = acapp
+                                    Core.Application.DocumentManager.MdiActiveDocument = acDoc
                                     nwDoc = Core.Application.DocumentManager.MdiActiveDocument
                                     mpDb = nwDoc.Database
 
@@ -419,7 +419,7 @@ Public Class MyCommands
                                                 ' or a height ratio outside 0.95 to 1.05. Example:
                                                 ' recorded height 100, now 94, ratio 0.94, so it is
                                                 ' flagged.
-                                                flaggy = (viewctr2 <> viewCtrA(IDoc)) Or _
+                                                wasTouched = (viewctr2 <> viewCtrA(IDoc)) Or _
                                                     (viewsize2 / viewSizeA(IDoc) < 0.95 Or viewsize2 / viewSizeA(IDoc) > 1.05)
 
                                                 ' Followers are scaled by the master's zoom ratio,
@@ -451,8 +451,8 @@ Public Class MyCommands
                                     End Using
 
                                     Core.Application.DocumentManager.MdiActiveDocument = actdoc
-                                    If flaggy Then
-                                        msEditor.WriteMessage("Warning: drawing " + acapp.Name + " was touched manually!" + vbNewLine)
+                                    If wasTouched Then
+                                        msEditor.WriteMessage("Warning: drawing " + acDoc.Name + " was touched manually!" + vbNewLine)
                                         Beep()
                                     End If
                                     If isDebug Then msEditor.WriteMessage(" >NEWVIEW= " + viewctr2.X.ToString + "," + viewctr2.Y.ToString)
