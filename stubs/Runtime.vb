@@ -17,11 +17,9 @@ Namespace Autodesk.AutoCAD.Runtime
         Inherits Attribute
 
         Public ReadOnly GlobalName As String
-        Public ReadOnly Flags As CommandFlags
 
         Public Sub New(ByVal globalName As String, ByVal flags As CommandFlags)
             Me.GlobalName = globalName
-            Me.Flags = flags
         End Sub
     End Class
 
